@@ -65,11 +65,6 @@ Namespace My
                 Return s_Windows.GetInstance()
             End Get
         End Property
-        ''' <summary>
-        ''' The attribute names Create__Instance__ and Dispose__Instance__ as strings, so renaming
-        ''' either method must be mirrored here.
-        ''' </summary>
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
        Friend NotInheritable Class MyWindows
             ''' <summary>
