@@ -90,7 +90,7 @@ Public Class Board
                                              Dim worker As New Thread(Sub() Serve(client, clientId)) With {.IsBackground = True}
                                              worker.Start()
                                          Loop
-                                     Catch ex As SocketException
+                                     Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is InvalidOperationException
                                      End Try
                                  End Sub) With {.IsBackground = True}
         accept.Start()
