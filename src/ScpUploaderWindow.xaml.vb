@@ -27,7 +27,7 @@ Public Class ScpUploaderWindow
         Dim port = If(parts.Length > 1, CInt(parts(1)), 22)
         Dim remote = txtRemoteFolder.Text.TrimEnd("/"c) & "/" & Path.GetFileName(txtFile.Text)
         Try
-            Using client As New ScpClient(parts(0), port, txtUser.Text, txtPassword.Password)
+            Using client As New ScpClient(parts(0), port, txtUser.Text, txtPassword.Password, RemotePathTransformation.ShellQuote)
                 client.Connect()
                 client.Upload(New FileInfo(txtFile.Text), remote)
             End Using

@@ -5,14 +5,14 @@ Namespace My
 
         Public Shared ReadOnly Property [Default] As MySettings = CType(Synchronized(New MySettings()), MySettings)
 
-        Private Function Item(Of T)(name As String) As T
+        Private Function Setting(Of T)(name As String) As T
             Return CType(Me(name), T)
         End Function
 
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("1")>
         Public Property Language As Integer
             Get
-                Return Item(Of Integer)(NameOf(Language))
+                Return Setting(Of Integer)(NameOf(Language))
             End Get
             Set(value As Integer)
                 Me(NameOf(Language)) = value
@@ -21,7 +21,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("127.0.0.1")>
         Public Property TesterMQTTBroker As String
             Get
-                Return Item(Of String)(NameOf(TesterMQTTBroker))
+                Return Setting(Of String)(NameOf(TesterMQTTBroker))
             End Get
             Set(value As String)
                 Me(NameOf(TesterMQTTBroker)) = value
@@ -30,7 +30,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("1883")>
         Public Property TesterMQTTPort As Integer
             Get
-                Return Item(Of Integer)(NameOf(TesterMQTTPort))
+                Return Setting(Of Integer)(NameOf(TesterMQTTPort))
             End Get
             Set(value As Integer)
                 Me(NameOf(TesterMQTTPort)) = value
@@ -39,7 +39,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("1000")>
         Public Property DefaultTimeOut As Integer
             Get
-                Return Item(Of Integer)(NameOf(DefaultTimeOut))
+                Return Setting(Of Integer)(NameOf(DefaultTimeOut))
             End Get
             Set(value As Integer)
                 Me(NameOf(DefaultTimeOut)) = value
@@ -48,7 +48,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("20")>
         Public Property DefaultGapPacketTime As Integer
             Get
-                Return Item(Of Integer)(NameOf(DefaultGapPacketTime))
+                Return Setting(Of Integer)(NameOf(DefaultGapPacketTime))
             End Get
             Set(value As Integer)
                 Me(NameOf(DefaultGapPacketTime)) = value
@@ -57,7 +57,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("False")>
         Public Property StandAloneParameters As Boolean
             Get
-                Return Item(Of Boolean)(NameOf(StandAloneParameters))
+                Return Setting(Of Boolean)(NameOf(StandAloneParameters))
             End Get
             Set(value As Boolean)
                 Me(NameOf(StandAloneParameters)) = value
@@ -66,7 +66,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("False")>
         Public Property StandAloneSections As Boolean
             Get
-                Return Item(Of Boolean)(NameOf(StandAloneSections))
+                Return Setting(Of Boolean)(NameOf(StandAloneSections))
             End Get
             Set(value As Boolean)
                 Me(NameOf(StandAloneSections)) = value
@@ -75,7 +75,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("False")>
         Public Property StandAloneUploader As Boolean
             Get
-                Return Item(Of Boolean)(NameOf(StandAloneUploader))
+                Return Setting(Of Boolean)(NameOf(StandAloneUploader))
             End Get
             Set(value As Boolean)
                 Me(NameOf(StandAloneUploader)) = value
@@ -84,7 +84,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("False")>
         Public Property StandAloneTerminal As Boolean
             Get
-                Return Item(Of Boolean)(NameOf(StandAloneTerminal))
+                Return Setting(Of Boolean)(NameOf(StandAloneTerminal))
             End Get
             Set(value As Boolean)
                 Me(NameOf(StandAloneTerminal)) = value
@@ -93,7 +93,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("1")>
         Public Property ProtocolAddress As Byte
             Get
-                Return Item(Of Byte)(NameOf(ProtocolAddress))
+                Return Setting(Of Byte)(NameOf(ProtocolAddress))
             End Get
             Set(value As Byte)
                 Me(NameOf(ProtocolAddress)) = value
@@ -102,7 +102,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("")>
         Public Property GenIOPort As String
             Get
-                Return Item(Of String)(NameOf(GenIOPort))
+                Return Setting(Of String)(NameOf(GenIOPort))
             End Get
             Set(value As String)
                 Me(NameOf(GenIOPort)) = value
@@ -112,7 +112,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting()>
         Public Property CloudClientId As String
             Get
-                Return Item(Of String)(NameOf(CloudClientId))
+                Return Setting(Of String)(NameOf(CloudClientId))
             End Get
             Set(value As String)
                 Me(NameOf(CloudClientId)) = value
@@ -121,7 +121,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("127.0.0.1")>
         Public Property CloudServerIp As String
             Get
-                Return Item(Of String)(NameOf(CloudServerIp))
+                Return Setting(Of String)(NameOf(CloudServerIp))
             End Get
             Set(value As String)
                 Me(NameOf(CloudServerIp)) = value
@@ -130,7 +130,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("127.0.0.1")>
         Public Property MQTTBroker As String
             Get
-                Return Item(Of String)(NameOf(MQTTBroker))
+                Return Setting(Of String)(NameOf(MQTTBroker))
             End Get
             Set(value As String)
                 Me(NameOf(MQTTBroker)) = value
@@ -139,7 +139,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("1883")>
         Public Property MQTTPort As Integer
             Get
-                Return Item(Of Integer)(NameOf(MQTTPort))
+                Return Setting(Of Integer)(NameOf(MQTTPort))
             End Get
             Set(value As Integer)
                 Me(NameOf(MQTTPort)) = value
@@ -149,7 +149,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("4")>
         Public Property Bauds As Integer
             Get
-                Return Item(Of Integer)(NameOf(Bauds))
+                Return Setting(Of Integer)(NameOf(Bauds))
             End Get
             Set(value As Integer)
                 Me(NameOf(Bauds)) = value
@@ -158,7 +158,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("")>
         Public Property FirmPort As String
             Get
-                Return Item(Of String)(NameOf(FirmPort))
+                Return Setting(Of String)(NameOf(FirmPort))
             End Get
             Set(value As String)
                 Me(NameOf(FirmPort)) = value
@@ -167,7 +167,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("True")>
         Public Property RecoverLastFile As Boolean
             Get
-                Return Item(Of Boolean)(NameOf(RecoverLastFile))
+                Return Setting(Of Boolean)(NameOf(RecoverLastFile))
             End Get
             Set(value As Boolean)
                 Me(NameOf(RecoverLastFile)) = value
@@ -176,7 +176,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("")>
         Public Property FirmFile As String
             Get
-                Return Item(Of String)(NameOf(FirmFile))
+                Return Setting(Of String)(NameOf(FirmFile))
             End Get
             Set(value As String)
                 Me(NameOf(FirmFile)) = value
@@ -185,7 +185,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("")>
         Public Property ParsPort As String
             Get
-                Return Item(Of String)(NameOf(ParsPort))
+                Return Setting(Of String)(NameOf(ParsPort))
             End Get
             Set(value As String)
                 Me(NameOf(ParsPort)) = value
@@ -194,7 +194,7 @@ Namespace My
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("")>
         Public Property ParameterFile As String
             Get
-                Return Item(Of String)(NameOf(ParameterFile))
+                Return Setting(Of String)(NameOf(ParameterFile))
             End Get
             Set(value As String)
                 Me(NameOf(ParameterFile)) = value

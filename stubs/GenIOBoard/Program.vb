@@ -1,4 +1,4 @@
-' The stand-in board as a console program:
+' Stand-in GenIO board, as a console program:
 '   GenIOBoard --port 5000 [--address 1] [--cloud-id ABCDE [--cloud-port 13000]] [--mqtt-port 1883]
 '              [--prog-id GENIO001] [--micro 1] [--slaves "Slave A,Slave B"] [--datetime]
 Module Program

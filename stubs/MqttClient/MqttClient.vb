@@ -20,12 +20,6 @@ Namespace MqttClient
         ''' <summary>Raised on the reader thread for each PUBLISH that arrives.</summary>
         Public Event MessageReceived(topic As String, payload As Byte())
 
-        Public ReadOnly Property IsConnected As Boolean
-            Get
-                Return Client.Connected
-            End Get
-        End Property
-
         ''' <summary>Opens the link and waits for the broker's CONNACK; throws when refused.</summary>
         Public Sub Connect(host As String, port As Integer, clientId As String, timeoutMs As Integer)
             If Not Client.ConnectAsync(host, port).Wait(timeoutMs) Then Throw New TimeoutException("MQTT broker not reached")

@@ -37,9 +37,6 @@ Namespace Syncfusion.Windows.Tools.Controls
     End Enum
 
     Public Enum DockSide
-        Left
-        Top
-        Right
         Bottom
     End Enum
 
