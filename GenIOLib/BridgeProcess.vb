@@ -25,7 +25,7 @@ Public Class BridgeProcess
                 Dev.OnUi(Sub()
                              Dev.SlaveDevices.Clear()
                              For i = 0 To count - 1
-                                 Dev.SlaveDevices.Add(ParametersEvaluator.GetText(names, i * NameLength, NameLength))
+                                 Dev.SlaveDevices.Add(New SlaveDevice With {.Name = ParametersEvaluator.GetText(names, i * NameLength, NameLength)})
                              Next
                          End Sub)
                 Log.Info($"{count} slave devices")

@@ -55,7 +55,7 @@ Public Class GenIODevice
     Public ReadOnly Property Incidences As New ObservableCollection(Of Incidence)
     Public ReadOnly Property IncidenceGroups As New ObservableCollection(Of IncidenceGroup)
     Public ReadOnly Property Counters As New ObservableCollection(Of Counter)
-    Public ReadOnly Property SlaveDevices As New ObservableCollection(Of String)
+    Public ReadOnly Property SlaveDevices As New ObservableCollection(Of SlaveDevice)
     Public ReadOnly Property Parameters As New List(Of GenIOParameter)
     Public Property ParametersInfo As String
     Public Property UseDateTime As Boolean
@@ -158,7 +158,7 @@ Public Class GenIODevice
             Log.Info($"Connected to {Describe()}: {Identification}")
             Return True
         Catch ex As Exception
-            Log.Error($"No connection to {Describe()}: {ex.Message}")
+            Log.Error($"No connection to {Describe()}: {ex.GetBaseException().Message}")
             CloseLink()
             Return False
         End Try

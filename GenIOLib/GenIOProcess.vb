@@ -65,7 +65,7 @@ Public MustInherit Class GenIOProcess
                 Status = PROCESS_STATE.ProcessStopped
             End If
         Catch ex As Exception
-            Log.Error($"{Me.GetType().Name}: {ex.Message}")
+            Log.Error($"{Me.GetType().Name}: {ex.GetBaseException().Message}")
             Status = PROCESS_STATE.ProcessError
         Finally
             Dev.Close()

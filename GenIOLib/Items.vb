@@ -190,6 +190,11 @@ Public Class Counter
     End Property
 End Class
 
+''' <summary>A slave board behind the bridge, by its name.</summary>
+Public Class SlaveDevice
+    Inherits GenIOItem
+End Class
+
 ''' <summary>The type of the custom views' list.</summary>
 Public Class GenIOView
 End Class

@@ -14,6 +14,7 @@ Namespace Syncfusion.UI.Xaml.Grid
         Private ReadOnly _Columns As New ObservableCollection(Of GridColumn)
 
         Public Sub New()
+            CanUserAddRows = False
             AddHandler _Columns.CollectionChanged, AddressOf ColumnsChanged
         End Sub
 

@@ -6,7 +6,7 @@ Public Class BridgeTests
             Dim dev = tb.Device()
             Dim bridge As New BridgeProcess(dev) With {.Operation = BridgeProcess.OPERATIONS.GET_LIST}
             TestBoard.RunToEnd(bridge)
-            Assert.Equal({"Boiler", "Pump"}, dev.SlaveDevices)
+            Assert.Equal({"Boiler", "Pump"}, dev.SlaveDevices.Select(Function(s) s.Name))
             bridge.Operation = BridgeProcess.OPERATIONS.SELECT_SLAVE
             bridge.SlaveIndex = 1
             TestBoard.RunToEnd(bridge)
