@@ -63,13 +63,13 @@ Public Class UsersTests
     Public Sub AddressIsAddedLastKeptAcrossLoadAndRemoved()
         Connections.Load()
         Assert.Equal({"MQTT", "CLOUD M2M"}, Connections.Availables.Skip(Connections.Availables.Count - 2))
-        Connections.UpdateIP("10.0.0.5:5000")
-        Assert.Equal("10.0.0.5:5000", Connections.Availables.Last())
+        Connections.UpdateIP("127.0.0.1:5999")
+        Assert.Equal("127.0.0.1:5999", Connections.Availables.Last())
         Connections.Load()
-        Assert.Equal("10.0.0.5:5000", Connections.Availables.Last())
-        Connections.UpdateIP("10.0.0.5:5000")
+        Assert.Equal("127.0.0.1:5999", Connections.Availables.Last())
+        Connections.UpdateIP("127.0.0.1:5999")
         Connections.Load()
-        Assert.DoesNotContain("10.0.0.5:5000", Connections.Availables)
+        Assert.DoesNotContain("127.0.0.1:5999", Connections.Availables)
         Assert.Equal(115200, Connections.GetBauds(Connections.BAUDS.B115200))
     End Sub
 End Class
