@@ -217,7 +217,7 @@ Public Class GenIODevice
         IsConnected = False
     End Sub
 
-    Friend Shared Function Checksum(frame As IEnumerable(Of Byte)) As Byte
+    Private Shared Function Checksum(frame As IEnumerable(Of Byte)) As Byte
         Return CByte(frame.Sum(Function(b) CInt(b)) And &HFF)
     End Function
 
