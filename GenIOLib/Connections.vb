@@ -38,6 +38,9 @@ Public Module Connections
         For i = 0 To wanted.Count - 1
             If Availables.Count <= i OrElse Availables(i) <> wanted(i) Then Availables.Insert(i, wanted(i))
         Next
+        While Availables.Count > wanted.Count
+            Availables.RemoveAt(wanted.Count)
+        End While
     End Sub
 
     ''' <summary>Adds the address last, or removes it when it is already listed, and saves the list.</summary>

@@ -1,8 +1,9 @@
 Imports System.Runtime.CompilerServices
 
 ''' <summary>
-''' Work done with a board on a thread of its own: Start connects and runs it, and
-''' OnProcessFinished tells when it has ended, also after a link error, which is logged.
+''' Work done with a board on a thread of its own: Start connects, on the caller's thread so that
+''' IsConnected holds when it returns, and runs it; OnProcessFinished tells when it has ended, also
+''' after a link error, which is logged.
 ''' </summary>
 Public MustInherit Class GenIOProcess
     Implements INotifyPropertyChanged
@@ -41,7 +42,8 @@ Public MustInherit Class GenIOProcess
     Public Sub Start()
         StopRequested = False
         Status = PROCESS_STATE.ProcessRunning
-        Dim worker As New Thread(AddressOf Run) With {.IsBackground = True}
+        Dim connected = Dev.Connect()
+        Dim worker As New Thread(Sub() Run(connected)) With {.IsBackground = True}
         worker.Start()
     End Sub
 
@@ -56,9 +58,9 @@ Public MustInherit Class GenIOProcess
 
     Protected MustOverride Sub Work()
 
-    Private Sub Run()
+    Private Sub Run(connected As Boolean)
         Try
-            If Not Dev.Connect() Then
+            If Not connected Then
                 Status = PROCESS_STATE.ProcessError
             Else
                 Work()

@@ -66,7 +66,6 @@ Public Class StatusProcess
                     WriteForce(Dev.DigitalOutputs.Select(Function(o) o.Forced), Dev.DigitalOutputs.Select(Function(o) o.ForcedValue))
                 ElseIf Mode = STATUS_MODE.AutomaticTest Then
                     If AutotestOutput >= Dev.DigitalOutputs.Count Then
-                        WriteForce(Dev.DigitalOutputs.Select(Function(o) False), Dev.DigitalOutputs.Select(Function(o) False))
                         Log.Info("Automatic test finished")
                         Exit Do
                     End If
@@ -81,6 +80,8 @@ Public Class StatusProcess
                 LogCycle()
                 Thread.Sleep(GapPacketTime)
             Loop
+            ' A forcing run, stopped or at its end, releases its forces: the outputs follow their inputs again.
+            If Mode <> STATUS_MODE.ClosedLoop Then Dev.Write(GenIODevice.AREAS.FORCE, 0, New Byte(2 * Dev.DigitalOutputs.Count + 2 * Dev.AnalogOutputs.Count - 1) {})
         Finally
             TesterClient?.Disconnect()
             TesterClient = Nothing
@@ -140,17 +141,19 @@ Public Class StatusProcess
         Dev.Write(GenIODevice.AREAS.FORCE, 0, data)
     End Sub
 
+    ''' <summary>Reads the counts, then the head again with the data, which is parsed only when its counts are those of the first read.</summary>
     Private Sub ReadStatistics()
-        Dim head = Dev.Read(GenIODevice.AREAS.STATS, 0, 12)
-        Dev.UseDateTime = (head(0) And 1) = 1
-        Dim d = BitConverter.ToUInt32(head, 1), t = BitConverter.ToUInt32(head, 5)
+        Dim counts = Dev.Read(GenIODevice.AREAS.STATS, 9, 3)
+        Dim nInc = counts(0), nGrp = counts(1), nCnt = counts(2)
+        Dim data = Dev.Read(GenIODevice.AREAS.STATS, 0, 12 + nInc * 9 + nGrp * 4 + nCnt * 8)
+        If data(9) <> nInc OrElse data(10) <> nGrp OrElse data(11) <> nCnt Then Return
+        Dev.UseDateTime = (data(0) And 1) = 1
+        Dim d = BitConverter.ToUInt32(data, 1), t = BitConverter.ToUInt32(data, 5)
         Dev.DataTimeStamp = New Date(CInt(d \ 10000), CInt(d \ 100 Mod 100), CInt(d Mod 100), CInt(t \ 10000), CInt(t \ 100 Mod 100), CInt(t Mod 100))
-        Dim nInc = head(9), nGrp = head(10), nCnt = head(11)
-        Dim data = Dev.Read(GenIODevice.AREAS.STATS, 12, nInc * 9 + nGrp * 4 + nCnt * 8)
         Fit(Dev.Incidences, nInc, "Incidence")
         Fit(Dev.IncidenceGroups, nGrp, "Group")
         Fit(Dev.Counters, nCnt, "Counter")
-        Dim p = 0
+        Dim p = 12
         For Each inc In Dev.Incidences
             inc.GroupCode = data(p)
             Dim first = BitConverter.ToUInt32(data, p + 1), second = BitConverter.ToUInt32(data, p + 5)

@@ -48,7 +48,6 @@ Public Class UploadFirmwareProcess
     End Sub
 
     Protected Overrides Sub Work()
-        MicroRead = False
         ResetMessage = ""
         If State = FIRMWARE_STATES.ReadMicro Then
             Micro = CType(Dev.Exec(GenIODevice.OPS.READ_MICRO)(0), Signer.ARQUITECTURES)
@@ -89,7 +88,11 @@ Public Class UploadFirmwareProcess
 
     Protected Overrides Sub Finished()
         MyBase.Finished()
-        ' Raised last: its handler may start the next step while this thread ends.
-        If MicroRead Then RaiseEvent OnMicroChanged(Me, Micro)
+        ' Raised last: its handler may start the next step while this thread ends. Only the run
+        ' that read the micro raises it.
+        If MicroRead Then
+            MicroRead = False
+            RaiseEvent OnMicroChanged(Me, Micro)
+        End If
     End Sub
 End Class

@@ -58,6 +58,7 @@ Partial Public Class Application
          GenioTesterEnabled = testerSetting.IsEnabled
          GenIOLib.Globals.SetEnvironment(AppDomain.CurrentDomain.BaseDirectory, CType(My.Settings.Language, Setup.LANGUAGES).ToString(), My.Settings.DefaultTimeOut, My.Settings.DefaultGapPacketTime, testerSetting)
          Connections.Load()
+         Connections.ProtocolAddress = My.Settings.ProtocolAddress
          GenIOUser.LoadUsers()
          Select Case (e.Args(0))
             Case "-u"

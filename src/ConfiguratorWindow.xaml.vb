@@ -146,12 +146,12 @@ Partial Public Class FirmwareUploadWindow
 
         If UpdFrm Is Nothing Then
             UpdFrm = New UploadFirmwareProcess(Dev)
-            UpdFrm.IsPartialTelecarga = False
             pgbProgress.DataContext = UpdFrm
             txtProgress.DataContext = UpdFrm
             AddHandler UpdFrm.OnProcessFinished, AddressOf UploaderProcessEnd
             AddHandler UpdFrm.OnMicroChanged, AddressOf MicroChanged
         End If
+        UpdFrm.IsPartialTelecarga = False
         UpdFrm.SetFileName(FileName, FileSize)
         UpdFrm.State = UploadFirmwareProcess.FIRMWARE_STATES.ReadMicro
         UpdFrm.Start()
@@ -168,12 +168,12 @@ Partial Public Class FirmwareUploadWindow
 
         If UpdFrm Is Nothing Then
             UpdFrm = New UploadFirmwareProcess(Dev)
-            UpdFrm.IsPartialTelecarga = True
             pgbProgress.DataContext = UpdFrm
             txtProgress.DataContext = UpdFrm
             AddHandler UpdFrm.OnProcessFinished, AddressOf UploaderProcessEnd
             AddHandler UpdFrm.OnMicroChanged, AddressOf MicroChanged
         End If
+        UpdFrm.IsPartialTelecarga = True
         UpdFrm.SetFileName(FileName, FileSize)
         UpdFrm.State = UploadFirmwareProcess.FIRMWARE_STATES.ReadMicro
         UpdFrm.Start()

@@ -24,9 +24,9 @@ Public Class ScpUploaderWindow
     ''' <summary>The address is "host" or "host:port"; a refusal is logged, not thrown.</summary>
     Sub DoUpload(Sender As Object)
         Dim parts = txtAddress.Text.Trim().Split(":"c)
-        Dim port = If(parts.Length > 1, CInt(parts(1)), 22)
         Dim remote = txtRemoteFolder.Text.TrimEnd("/"c) & "/" & Path.GetFileName(txtFile.Text)
         Try
+            Dim port = If(parts.Length > 1, CInt(parts(1)), 22)
             Using client As New ScpClient(parts(0), port, txtUser.Text, txtPassword.Password, RemotePathTransformation.ShellQuote)
                 client.Connect()
                 client.Upload(New FileInfo(txtFile.Text), remote)

@@ -15,8 +15,8 @@ Public Class SectionsWindow
     End Sub
 
     Function CanAdd(Sender As Object) As Boolean
-        Dim n As Integer
-        Return txtName.Text.Trim() <> "" AndAlso Not txtName.Text.Contains(";") AndAlso Integer.TryParse(txtStart.Text, n) AndAlso Integer.TryParse(txtLength.Text, n)
+        Dim start, length As Integer
+        Return txtName.Text.Trim() <> "" AndAlso Not txtName.Text.Contains(";") AndAlso Integer.TryParse(txtStart.Text, start) AndAlso Integer.TryParse(txtLength.Text, length) AndAlso start >= 0 AndAlso length >= 0
     End Function
 
     Sub DoAdd(Sender As Object)

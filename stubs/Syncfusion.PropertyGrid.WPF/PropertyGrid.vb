@@ -1,5 +1,6 @@
 ' Stand-in for the Syncfusion PropertyGrid (Syncfusion.PropertyGrid.WPF): one row per public
-' property of SelectedObject, with a check box, a list or a text box bound two-way to it.
+' property of SelectedObject, with a check box, a list or a text box bound two-way to it, which
+' writes the property as the user types.
 
 <Assembly: XmlnsDefinition("http://schemas.syncfusion.com/wpf", "Syncfusion.Windows.PropertyGrid")>
 
@@ -21,7 +22,7 @@ Namespace Syncfusion.Windows.PropertyGrid
                 If value IsNot Nothing Then
                     For Each p In value.GetType().GetProperties().Where(Function(q) q.CanRead AndAlso q.CanWrite)
                         Dim editor As FrameworkElement
-                        Dim bind As New Binding(p.Name) With {.Mode = BindingMode.TwoWay}
+                        Dim bind As New Binding(p.Name) With {.Mode = BindingMode.TwoWay, .UpdateSourceTrigger = UpdateSourceTrigger.PropertyChanged}
                         If p.PropertyType Is GetType(Boolean) Then
                             editor = New CheckBox()
                             editor.SetBinding(CheckBox.IsCheckedProperty, bind)

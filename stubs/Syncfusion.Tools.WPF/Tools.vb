@@ -1,6 +1,6 @@
 ' Stand-in for the Syncfusion tools (Syncfusion.Tools.WPF): ComboBoxAdv, MaskedTextBox,
 ' TabControlExt, TabItemExt and DockingManager, each on the nearest WPF control, with only the
-' members that GenIO uses.
+' members that GenIO uses. DockingManager activates a selected document by focusing it.
 
 <Assembly: XmlnsDefinition("http://schemas.syncfusion.com/wpf", "Syncfusion.Windows.Tools.Controls")>
 
@@ -71,6 +71,15 @@ Namespace Syncfusion.Windows.Tools.Controls
 
         Public Sub SelectItem(element As Object)
             SelectedItem = element
+        End Sub
+
+        ''' <summary>Activates the selected document: keyboard focus moves to its element once it is shown.</summary>
+        Protected Overrides Sub OnSelectionChanged(e As SelectionChangedEventArgs)
+            MyBase.OnSelectionChanged(e)
+            Dim element = TryCast(SelectedItem, UIElement)
+            If element Is Nothing Then Return
+            element.Focusable = True
+            Dispatcher.BeginInvoke(New Action(Sub() element.Focus()), Threading.DispatcherPriority.Input)
         End Sub
 
         Protected Overrides Sub PrepareContainerForItemOverride(element As DependencyObject, item As Object)

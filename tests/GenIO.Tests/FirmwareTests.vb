@@ -34,6 +34,13 @@ Public Class FirmwareTests
             TestBoard.WaitFor(Function() told = Signer.ARQUITECTURES.STM32H7)
             Assert.NotEqual(".bin", Signer.TargetExtension(told))
             Assert.Equal(".bin", Signer.TargetExtension(Signer.ARQUITECTURES.STM32F4))
+            ' With the board away the connect fails: the run still finishes, and tells no micro.
+            tb.Board.Stop()
+            told = Signer.ARQUITECTURES.MICRO_UNKNOWN
+            TestBoard.RunToEnd(up)
+            Thread.Sleep(200)
+            Assert.Equal(GenIOProcess.PROCESS_STATE.ProcessError, up.Status)
+            Assert.Equal(Signer.ARQUITECTURES.MICRO_UNKNOWN, told)
         End Using
     End Sub
 

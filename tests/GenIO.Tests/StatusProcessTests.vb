@@ -6,7 +6,8 @@ Public Class StatusProcessTests
             Dim dev = tb.Device()
             Dim pr As New StatusProcess(dev) With {.Mode = StatusProcess.STATUS_MODE.ClosedLoop}
             TestBoard.RunToEnd(pr, Sub()
-                                       TestBoard.WaitFor(Function() dev.IsConnected AndAlso dev.Actions.Count = 4)
+                                       Assert.True(dev.IsConnected, "connected when Start returns, as the next requery of Stop sees it")
+                                       TestBoard.WaitFor(Function() dev.Actions.Count = 4)
                                        Assert.Equal(GenIOProcess.PROCESS_STATE.ProcessRunning, pr.Status)
                                        pr.Stop()
                                    End Sub)
@@ -31,6 +32,9 @@ Public Class StatusProcessTests
                                        TestBoard.WaitFor(Function() dev.DigitalInputs(0).Value = DigitalInput.STATES.OFF AndAlso dev.DigitalOutputs(0).Value = 1 AndAlso dev.AnalogOutputs(1).Value = 1234)
                                        pr.Stop()
                                    End Sub)
+            ' The board's FORCE area (24 bytes), read with a frame of its own: Stop released every force.
+            Dim force = tb.Board.Handle({2, 1, 1, 6, 2, 0, 0, 0, 0, 24, 34, 3})
+            Assert.Equal(New Byte(23) {}, force.Skip(4).Take(24))
         End Using
     End Sub
 
@@ -59,10 +63,17 @@ Public Class StatusProcessTests
                                        TestBoard.WaitFor(Function() dev.Counters.Count = 8 AndAlso dev.Counters(0).Partial > 4 AndAlso dev.Incidences.Count = 10)
                                        Assert.Equal(CUInt(dev.Counters.Sum(Function(c) c.Partial)), CUInt(dev.IncidenceGroups.Sum(Function(g) g.Value)))
                                        Assert.Equal(dev.Counters(0).Total, dev.Incidences.Where(Function(i) i.GroupCode = 0).Max(Function(i) i.Operation))
-                                       dev.ClearCounters = GenIODevice.DELETE_STATES.Started
-                                       TestBoard.WaitFor(Function() dev.ClearCounters = GenIODevice.DELETE_STATES.Done)
-                                       TestBoard.WaitFor(Function() dev.Counters(0).Partial < dev.Counters(0).Total - 3)
+                                       ' Each cycle's values, seen once its last counter changes, must agree while the cleared incidences fill up again.
+                                       Dim disagreements = 0
+                                       AddHandler dev.Counters.Last().PropertyChanged, Sub(s, e) If dev.Counters.Sum(Function(c) CLng(c.Partial)) <> dev.IncidenceGroups.Sum(Function(g) CLng(g.Value)) OrElse dev.Counters.Any(Function(c) c.Partial > c.Total) Then disagreements += 1
+                                       For round = 1 To 5
+                                           dev.ClearCounters = GenIODevice.DELETE_STATES.Started
+                                           TestBoard.WaitFor(Function() dev.ClearCounters = GenIODevice.DELETE_STATES.Done AndAlso dev.Incidences.Count < 10)
+                                           TestBoard.WaitFor(Function() dev.Incidences.Count = 10)
+                                       Next
+                                       Assert.True(dev.Counters(0).Partial < dev.Counters(0).Total - 3)
                                        pr.Stop()
+                                       Assert.Equal(0, disagreements)
                                    End Sub)
             Assert.InRange(dev.DataTimeStamp, Date.Now.AddSeconds(-10), Date.Now)
             Assert.False(dev.UseDateTime)
