@@ -1,6 +1,7 @@
 ''' <summary>
-''' Reads the board's inputs and outputs each cycle, forces outputs in OpenLoop and AutomaticTest,
-''' reads the counters while statistics are on, and logs each cycle's values.
+''' Reads the board's inputs and outputs each cycle, forces outputs in OpenLoop and AutomaticTest
+''' and releases them when such a run ends, reads the counters while statistics are on, and logs
+''' each cycle's values.
 ''' </summary>
 Public Class StatusProcess
     Inherits GenIOProcess
