@@ -95,9 +95,8 @@ Partial Public Class FirmwareUploadWindow
                     If My.Settings.CloudClientId Is Nothing Then
                         Dim CloudDlg As New wndCloud
                         CloudDlg.ShowDialog()
-                    Else
-                        Dev.SetIpAndPort(My.Settings.CloudServerIp, 13000, My.Settings.CloudClientId)
                     End If
+                    Dev.SetIpAndPort(My.Settings.CloudServerIp, 13000, My.Settings.CloudClientId)
                 Else
                     Dim part() As String = cmbPorts.SelectedValue.ToString.Split(":")
                     Dev.SetIpAndPort(part(0), part(1), Nothing)
@@ -184,6 +183,8 @@ Partial Public Class FirmwareUploadWindow
         Dispatcher.Invoke(
             Sub()
                 CommandManager.InvalidateRequerySuggested()
+                ' A window closed during the run has dropped its process.
+                If UpdFrm Is Nothing Then Return
                 If UpdFrm.IsBadProgId Then
                     UpdFrm.IsBadProgId = False
                     Log.Error(My.Resources.GenIOMsg.LogFirmBadId)
@@ -206,6 +207,7 @@ Partial Public Class FirmwareUploadWindow
     Sub MicroChanged(Sender As Object, TargetMicro As Signer.ARQUITECTURES)
         Dispatcher.Invoke(
             Sub()
+                If UpdFrm Is Nothing Then Return
                 If TargetMicro = Signer.ARQUITECTURES.MICRO_UNKNOWN Then
                     MessageBox.Show(My.Resources.GenIOMsg.ProcessorUnknown, "GenIO", MessageBoxButton.OK, MessageBoxImage.Stop)
                 Else
@@ -245,7 +247,10 @@ Partial Public Class FirmwareUploadWindow
     End Sub
 
     Sub SetWatcher()
-        If Watcher IsNot Nothing Then RemoveHandler Watcher.Changed, AddressOf FileChanged
+        If Watcher IsNot Nothing Then
+            RemoveHandler Watcher.Changed, AddressOf FileChanged
+            Watcher.Dispose()
+        End If
         Watcher = New FileSystemWatcher
         Watcher.Path = Path.GetDirectoryName(FileName)
         Watcher.Filter = Path.GetFileName(FileName)
@@ -264,5 +269,6 @@ Partial Public Class FirmwareUploadWindow
 
     Private Sub wndUploader_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         UpdFrm = Nothing
+        Watcher?.Dispose()
     End Sub
 End Class

@@ -29,9 +29,8 @@ Public Class wndCloud
         Return True
     End Function
     Public Sub DoTestConnection(Sender As Object)
-        ' Fewer than five characters is rejected here, but only exactly five survive the Closing
-        ' handler, so a longer code can be tested yet is cleared on close.
-        If txtClientId.Text.Length < 5 Then
+        ' Only a code of exactly five characters is tested, the only length the Closing handler keeps.
+        If txtClientId.Text.Length <> 5 Then
             MessageBox.Show(My.Resources.GenIOMsg.CloudIdLen, "", MessageBoxButton.OK, MessageBoxImage.Error)
             Exit Sub
         End If

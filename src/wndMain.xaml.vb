@@ -115,15 +115,14 @@ Public Class wndMain
             If (cmbPorts.SelectedValue.ToString.Contains(":") Or (cmbPorts.SelectedValue.ToString = "CLOUD M2M")) Then
                 If cmbPorts.SelectedValue.ToString = "CLOUD M2M" Then
                     GenIOLib.Globals.SetCloudParameters(True)
-                    ' Without a stored client id, only the cloud setup dialog opens and the device
-                    ' gets no address on this call.
+                    ' Without a stored client id, the cloud setup dialog opens first, and the device
+                    ' takes the id that it stored.
                     If My.Settings.CloudClientId Is Nothing Then
                         Dim cloud As New wndCloud
                         cloud.ShowDialog()
-                    Else
-                        ' The cloud server port is fixed at 13000.
-                        Dev.SetIpAndPort(My.Settings.CloudServerIp, 13000, My.Settings.CloudClientId)
                     End If
+                    ' The cloud server port is fixed at 13000.
+                    Dev.SetIpAndPort(My.Settings.CloudServerIp, 13000, My.Settings.CloudClientId)
                 Else
                     Dim AddressPort() As String = cmbPorts.SelectedValue.ToString.Split(":"c)
                     Dev.SetIpAndPort(AddressPort(0), CType(AddressPort(1), UInt16), Nothing)
@@ -180,7 +179,7 @@ Public Class wndMain
             dgrAnaOutputs.Columns(2).Width = 0
         Else
             dgrOutputs.Columns(2).Width = dgrOutputs.Columns(2).MaximumWidth
-            dgrOutputs.Columns(3).Width = dgrOutputs.Columns(2).MaximumWidth
+            dgrOutputs.Columns(3).Width = dgrOutputs.Columns(3).MaximumWidth
             dgrAnaOutputs.Columns(2).Width = dgrAnaOutputs.Columns(2).MaximumWidth
 
             ' Only one actions window exists. Its Closed handler clears the field, so the next run
@@ -227,13 +226,12 @@ Public Class wndMain
             .FileName = AppDomain.CurrentDomain.BaseDirectory & "Exports\" & $"Counters_{Date.Now.ToString("yyMMddHHmmss")}.csv",
             .InitialDirectory = AppDomain.CurrentDomain.BaseDirectory & "Exports"
         }
-        saveFileDialog1.ShowDialog()
-        If Not saveFileDialog1.FileName = "" Then
+        If saveFileDialog1.ShowDialog() = True AndAlso Not saveFileDialog1.FileName = "" Then
             ' FileMode.Create overwrites an existing file of the same name.
             Dim FS As New IO.FileStream(saveFileDialog1.FileName, IO.FileMode.Create)
             Dim SW As New IO.StreamWriter(FS)
             SW.WriteLine(My.Resources.GenIOMsg.FileCntLocalTime & " " & Date.Now.ToString)
-            SW.WriteLine(My.Resources.GenIOMsg.FileCntLocalTime & " " & Dev.Identification)
+            SW.WriteLine(My.Resources.GenIOMsg.FileCntDevice & " " & Dev.Identification)
             SW.WriteLine(Dev.DataTimeStamp)
             SW.WriteLine(My.Resources.GenIOMsg.FileCntLastErrors)
 
@@ -376,6 +374,9 @@ Public Class wndMain
                     da1.AutoReverse = True
                     tgbLogData.BeginAnimation(Control.FontSizeProperty, da1)
                 End If
+            Else
+                ' A cancelled dialog starts no logging, so the toggle goes back off.
+                tgbLogData.IsChecked = False
             End If
         End If
     End Sub

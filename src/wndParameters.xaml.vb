@@ -54,7 +54,7 @@ Public Class wndParameters
     End Sub
 
     Public Sub LoadParameters(ByVal FileName As String)
-        Dim reader As StreamReader
+        Dim reader As StreamReader = Nothing
         Dim stl As String
         Dim WrapPan As WrapPanel
         Try
@@ -82,8 +82,9 @@ Public Class wndParameters
             ProfileLength = 0
             Do While (Not reader.EndOfStream)
                 stl = reader.ReadLine
-                ' A later line starting with "#" ends the parameter section. An empty line makes
-                ' stl(0) throw, which aborts the whole load through the Catch.
+                ' A later line starting with "#" ends the parameter section. Empty lines are
+                ' skipped.
+                If stl = "" Then Continue Do
                 If stl(0) = "#" Then
                     Exit Do
                 End If
@@ -196,6 +197,10 @@ Public Class wndParameters
             HasProfile = True
             Mouse.SetCursor(Cursors.Arrow)
         Catch ex As Exception
+            ' A failed load leaves no usable profile, whatever was loaded before it.
+            HasProfile = False
+            reader?.Close()
+            Mouse.SetCursor(Cursors.Arrow)
             Log.[Error](My.Resources.GenIOMsg.LogLoadParsFailed, ex.Message)
         End Try
 
@@ -220,7 +225,7 @@ Public Class wndParameters
         Dev.ParametersInfo = GenIOUser.ActiveUser.Name & "#" & DateTime.Now.ToString("dd/MM/yy HH:mm:ss")
         Pars.Operation = ParametersProcess.OPERATIONS.WRITE
         ' Only "host:port" entries wait for the write on the device.
-        If cmbPorts.SelectedValue.ToString.Contains(":") Then
+        If cmbPorts.SelectedValue IsNot Nothing AndAlso cmbPorts.SelectedValue.ToString.Contains(":") Then
             Pars.AwaitWriteOnDevice = True
         End If
         Pars.Start()
@@ -260,10 +265,11 @@ Public Class wndParameters
             ' A cancelled dialog leaves FileName empty, and nothing is loaded.
             If .FileName <> "" Then
                 LoadParameters(.FileName)
-                ' The path is stored even if LoadParameters failed, because that method catches
-                ' its own errors.
-                My.Settings.ParameterFile = .FileName
-                My.Settings.Save()
+                ' LoadParameters catches its own errors; the path is stored only when it loaded.
+                If HasProfile Then
+                    My.Settings.ParameterFile = .FileName
+                    My.Settings.Save()
+                End If
             End If
         End With
 
@@ -286,6 +292,7 @@ Public Class wndParameters
                 Dim scr As New FileStream(.FileName & "c", FileMode.Open)
                 Dim srdr As New StreamReader(scr)
                 Dev.ParametersInfo = srdr.ReadLine
+                Dim loaded As Boolean = True
                 ' Records are read in Index order, one line per parameter, after the info line. A
                 ' file saved from a profile with different parameters or order will land values on
                 ' the wrong parameters.
@@ -332,13 +339,15 @@ Public Class wndParameters
                         Log.Info($"Error in parameter {p.Description}. Cause: {ex.Message}")
                         Log.Info(ex)
                         MessageBox.Show($"Error in parameter {p.Description}. Cause: {ex.Message}" + "Loading process will be aborted.", "GenIO", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                        loaded = False
                         Exit For
                     End Try
                 Next
                 srdr.Close()
                 File.Delete(.FileName & "c")
-                Log.Info(My.Resources.GenIOMsg.LogParLoadedSuccessful)
-                Pars.HasReceived = True
+                ' An aborted load leaves values that are not to be uploaded.
+                If loaded Then Log.Info(My.Resources.GenIOMsg.LogParLoadedSuccessful)
+                Pars.HasReceived = loaded
             End If
         End With
     End Sub
@@ -536,7 +545,7 @@ Public Class wndParameters
                         swr.WriteLine("")
                     End If
                 Next
-                swr.WriteLine("}")
+                swr.WriteLine("};")
                 swr.Close()
                 Log.Info(My.Resources.GenIOMsg.LogParSavedSuccessful)
             End If
@@ -560,15 +569,14 @@ Public Class wndParameters
             If cmbPorts.SelectedValue.ToString.Contains(":") Or cmbPorts.SelectedValue.ToString = "CLOUD M2M" Then
                 If cmbPorts.SelectedValue.ToString = "CLOUD M2M" Then
                     GenIOLib.Globals.SetCloudParameters(True)
-                    ' Without a stored client id, the cloud setup window is shown, and this call
-                    ' does not set the device address.
+                    ' Without a stored client id, the cloud setup window is shown first, and the
+                    ' device takes the id that it stored.
                     If My.Settings.CloudClientId Is Nothing Then
                         Dim wnd As New wndCloud
                         wnd.ShowDialog()
-                    Else
-                        ' Cloud links always use port 13000.
-                        Dev.SetIpAndPort(My.Settings.CloudServerIp, 13000, My.Settings.CloudClientId)
                     End If
+                    ' Cloud links always use port 13000.
+                    Dev.SetIpAndPort(My.Settings.CloudServerIp, 13000, My.Settings.CloudClientId)
                 Else
                     ' Entries of the form "host:port" split into host and port.
                     Dim connStr = cmbPorts.SelectedValue.ToString.Split(":")

@@ -26,6 +26,7 @@ Partial Class wndSplash
     End Sub
 
     Private Sub Tmr_Tick(sender As Object, e As EventArgs) Handles Tmr.Tick
+        Tmr.Stop()
         Close()
     End Sub
 
@@ -68,6 +69,7 @@ Partial Class wndSplash
     ''' The preview event catches clicks on any child control.
     ''' </summary>
     Private Sub wndSplash_PreviewMouseDown(sender As Object, e As MouseButtonEventArgs) Handles Me.PreviewMouseDown
+        Tmr.Stop()
         Close()
     End Sub
 End Class

@@ -84,10 +84,15 @@ Namespace My
                         End If
                     Else : s_WindowBeingCreated = New Global.System.Collections.Hashtable()
                     End If
-                    ' The type is recorded before New T() runs, so a re-entrant request from
-                    ' inside the constructor reaches the check above.
+                    ' The type is recorded while New T() runs, so a re-entrant request from
+                    ' inside the constructor reaches the check above; it is removed once the
+                    ' constructor has ended, so a later read can build a fresh window.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else : Return instance
                 End If
             End Function

@@ -16,6 +16,7 @@ Namespace My.Resources
         Public Shared ReadOnly Property CountersSaved As String = Text(NameOf(CountersSaved))
         Public Shared ReadOnly Property DeleteCountersQuery As String = Text(NameOf(DeleteCountersQuery))
         Public Shared ReadOnly Property FileCntCounters As String = Text(NameOf(FileCntCounters))
+        Public Shared ReadOnly Property FileCntDevice As String = Text(NameOf(FileCntDevice))
         Public Shared ReadOnly Property FileCntGroupedErrors As String = Text(NameOf(FileCntGroupedErrors))
         Public Shared ReadOnly Property FileCntLastErrors As String = Text(NameOf(FileCntLastErrors))
         Public Shared ReadOnly Property FileCntLocalTime As String = Text(NameOf(FileCntLocalTime))
