@@ -18,7 +18,7 @@ Public Class wndUsersManagement
 
     Property GenUser As GenIOUser = New GenIOUser
 
-    Private Sub wndCredentials_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
+    Private Sub wndUsersManagement_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
         txtUser.Focus()
         ' Bindings resolve only once DataContext is set; it precedes the level selection so index
         ' 0 reaches GenUser.Level.
@@ -48,17 +48,17 @@ Public Class wndUsersManagement
         ' added to the list itself.
         GenIOUser.AddUser(GenUser.Clone)
         GenUser.Name = ""
-        GenUser.Level = GenIOUser.USER_LEVELS.[Default]
+        GenUser.Level = GenIOUser.USER_LEVELS.Default
         txtPassword.Password = ""
         txtRepPassword.Password = ""
     End Sub
 
     Function CanRemove(Sender As Object) As Boolean
-        Return (dgrDevices.CurrentItem IsNot Nothing)
+        Return (dgrUsers.CurrentItem IsNot Nothing)
     End Function
 
     Sub DoRemove(Sender As Object)
-        Users.Remove(dgrDevices.SelectedItem)
+        Users.Remove(dgrUsers.SelectedItem)
     End Sub
 
     Private Sub wndUsersManagement_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
