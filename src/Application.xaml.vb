@@ -52,7 +52,7 @@ Partial Public Class Application
          Logger.EnableLog()
 
          Dim testerSetting As New MqttSetup
-         testerSetting.IsEnabled = IIf(e.Args(0) = "-gt", True, False)
+         testerSetting.IsEnabled = (e.Args(0) = "-gt")
          testerSetting.Broker = My.Settings.TesterMQTTBroker
          testerSetting.Port = My.Settings.TesterMQTTPort
          GenioTesterEnabled = testerSetting.IsEnabled

@@ -10,17 +10,11 @@ Imports Syncfusion.Windows.Tools.Controls
 
 Partial Public Class FirmwareUploadWindow
     Implements INotifyPropertyChanged
-    Property CmdSelectFile As RelayCommand(Of Object) = New RelayCommand(Of Object) _
-        (New Action(Of Object)(AddressOf DoSelectFile), _
-         New Predicate(Of Object)(AddressOf CanSelectFile))
+    Property CmdSelectFile As New RelayCommand(Of Object)(AddressOf DoSelectFile, AddressOf CanSelectFile)
 
-    Property CmdUpload As RelayCommand(Of Object) = New RelayCommand(Of Object) _
-       (New Action(Of Object)(AddressOf DoUpload), _
-        New Predicate(Of Object)(AddressOf CanUpload))
+    Property CmdUpload As New RelayCommand(Of Object)(AddressOf DoUpload, AddressOf CanUpload)
 
-    Property CmdMultiUpload As RelayCommand(Of Object) = New RelayCommand(Of Object) _
-      (New Action(Of Object)(AddressOf DoPartialUpload), _
-       New Predicate(Of Object)(AddressOf CanPartialUpload))
+    Property CmdMultiUpload As New RelayCommand(Of Object)(AddressOf DoPartialUpload, AddressOf CanPartialUpload)
 
     Dim Dev As GenIODevice = New GenIODevice
     Dim Sections As List(Of String) = New List(Of String)

@@ -201,7 +201,7 @@ Public Class wndParameters
             HasProfile = False
             reader?.Close()
             Mouse.SetCursor(Cursors.Arrow)
-            Log.[Error](My.Resources.GenIOMsg.LogLoadParsFailed, ex.Message)
+            Log.Error(My.Resources.GenIOMsg.LogLoadParsFailed, ex.Message)
         End Try
 
     End Sub
@@ -410,7 +410,7 @@ Public Class wndParameters
                 sbr.Close()
                 Dim bytesList = buff.ToList
                 ' The first 30 bytes hold the info text, and parameter data starts at offset 30.
-                Dev.ParametersInfo = ParametersEvaluator.GetText(bytesList.ToList, 0, 30)
+                Dev.ParametersInfo = ParametersEvaluator.GetText(bytesList, 0, 30)
                 Dim index = 30
                 ' The byte sizes advanced here must match the sizes counted into ProfileLength and
                 ' written by DoSaveBIN.
@@ -562,7 +562,7 @@ Public Class wndParameters
         ' Without a selected port, Pars is still assigned, using GENIO_PARS and no finish handler.
         If cmbPorts.SelectedValue Is Nothing Then
             Pars = New ParametersProcess(Dev, GenIODevice.PROTOCOL_TYPES.GENIO_PARS)
-            Log.[Error](My.Resources.GenIOMsg.LogCommPortNotDefined)
+            Log.Error(My.Resources.GenIOMsg.LogCommPortNotDefined)
         Else
             ' The cloud flag is reset on every call and set again only for "CLOUD M2M".
             GenIOLib.Globals.SetCloudParameters(False)
@@ -583,9 +583,9 @@ Public Class wndParameters
                     Dev.SetIpAndPort(connStr(0), connStr(1), Nothing)
                 End If
             ElseIf cmbPorts.SelectedValue.ToString = "MQTT" Then
-                Dev.SetMqttIpAndPort(My.Settings.MQTTBroker, CUShort(My.Settings.MQTTPort))
+                Dev.SetMqttIpAndPort(My.Settings.MQTTBroker, My.Settings.MQTTPort)
             Else
-                Dev.SetCommAndBauds(Connections.GetCOMFromAvailable(cmbPorts.SelectedValue), Connections.GetBauds(CInt(My.Settings.Bauds)))
+                Dev.SetCommAndBauds(Connections.GetCOMFromAvailable(cmbPorts.SelectedValue), Connections.GetBauds(My.Settings.Bauds))
             End If
             ' Pars is created only once per loaded profile. LoadParameters clears it so that the
             ' protocol and ProfileLength are chosen again for the new profile.
